@@ -1,0 +1,55 @@
+Imports System.Runtime.InteropServices
+
+Public Class CFSound
+    Private m_soundBytes As Byte()
+    Private m_fileName As String
+
+    <DllImport("CoreDll.dll", EntryPoint:="PlaySound", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    Public Shared Function WCE_PlaySound(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef szSound As [String], ByVal hMod As IntPtr, ByVal flags As Integer) As Integer
+    End Function
+
+    <DllImport("CoreDll.dll", EntryPoint:="PlaySound", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    Public Shared Function WCE_PlaySoundBytes(ByVal szSound As Byte(), ByVal hMod As IntPtr, ByVal flags As Integer) As Integer
+    End Function
+
+    Public Sub New(ByVal fileName As String)
+        ' Set membervariable
+        Me.m_fileName = fileName
+    End Sub
+
+    Public Sub New(ByVal stream As IO.Stream)
+        ReDim m_soundBytes(stream.Length)
+
+        stream.Read(m_soundBytes, 0, CInt(Fix(stream.Length)))
+    End Sub
+
+    Public Sub Play()
+        If m_fileName IsNot Nothing Then
+            WCE_PlaySound(m_fileName, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_FILENAME)))
+        Else
+            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_MEMORY)))
+        End If
+    End Sub
+
+    Public Sub PlaySync()
+        If m_fileName IsNot Nothing Then
+            WCE_PlaySound(m_fileName, IntPtr.Zero, CInt(Fix(Flags.SND_SYNC Or Flags.SND_FILENAME)))
+        Else
+            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, CInt(Fix(Flags.SND_SYNC Or Flags.SND_MEMORY)))
+        End If
+    End Sub
+
+    Private Enum Flags
+        SND_SYNC = &H0
+        SND_ASYNC = &H1
+        SND_NODEFAULT = &H2
+        SND_MEMORY = &H4
+        SND_LOOP = &H8
+        SND_NOSTOP = &H10
+        SND_NOWAIT = &H2000
+        SND_ALIAS = &H10000
+        SND_ALIAS_ID = &H110000
+        SND_FILENAME = &H20000
+        SND_RESOURCE = &H40004
+    End Enum
+End Class
