@@ -293,6 +293,7 @@ Partial Class MainForm
         Me.ToolBar1.Buttons.Add(Me.ToolBarButton6)
         Me.ToolBar1.Buttons.Add(Me.tbOrder)
         Me.ToolBar1.ImageList = Me.imgListDiv
+        Me.ToolBar1.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.ToolBarButton3.Style = System.Windows.Forms.ToolBarButtonStyle.Separator
         Me.ToolBarButton4.Style = System.Windows.Forms.ToolBarButtonStyle.Separator
         Me.ToolBarButton5.Style = System.Windows.Forms.ToolBarButtonStyle.Separator

@@ -197,7 +197,7 @@ Public Class MainForm
         End If
     End Sub
     Private Sub WriteXMLFile()
-        MyXmlString = IOTool.GetThisDir & "order.xml"
+        MyXmlString = IOTool.GetThisDir & "\order.xml"
         SaveXMLOrder(MyXmlString)
     End Sub
 
@@ -286,7 +286,7 @@ Public Class MainForm
                     Application.DoEvents()
                     treeMenu.Enabled = False
                     LoadEmployees()
-                    TabControl1.SelectedIndex = FindTabControl("Employees")
+                    Me.Invoke(New MethodInvoker(Sub() TabControl1.SelectedIndex = FindTabControl("Employees")))
                 Case "REQMENU"
                     WriteXMLMenu(athData(1), "\assortiment.xml")
                     treeMenu.Enabled = True
@@ -297,7 +297,7 @@ Public Class MainForm
                 Case "REQTABLE"
                     WriteXMLMenu(athData(1), "\lopendeorders.xml")
                     dgTableOrders.Invoke(New EventHandler(AddressOf UpdateFetchGrid))
-                    TabControl1.SelectedIndex = 1
+                    Me.Invoke(New MethodInvoker(Sub() TabControl1.SelectedIndex = 1))
                     Dim MyPlayer9 As CFSound = New CFSound(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("DigiWaiterPDA.reminder.wav"))
                     MyPlayer9.Play()
                     Me.Invoke(New EventHandler(AddressOf EnableButtons))
@@ -769,6 +769,9 @@ Public Class MainForm
 
 #Region "Form Events"
     Private Sub MainForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+        ' Mono validates every text box before closing and cancels on a failure (the empty e-mail
+        ' of the About tab); the device closes without validating.
+        e.Cancel = False
         Try
             If MFclient.Connected = True Then
                 MFclient.SendData("DISCONNECT")

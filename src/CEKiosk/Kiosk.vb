@@ -99,6 +99,7 @@ Public Class Kiosk
         sip.Location = New Point(_mainForm.ClientRectangle.Width - sip.Width - 2, _
                                   _mainForm.ClientRectangle.Height - sip.Height - 2)
         _mainForm.Controls.Add(sip)
+        sip.BringToFront()
 
 
     End Sub
@@ -135,6 +136,7 @@ Public Class Kiosk
         ShowSIP(Not ((info.fdwFlags And SIPF_ON) = SIPF_ON))
     End Sub
 
+    <StructLayout(LayoutKind.Sequential)> _
     Private Class SIPINFO
         Public cbSize As Integer
         Public fdwFlags As Integer
