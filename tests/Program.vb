@@ -66,6 +66,37 @@ Friend NotInheritable Class Program
         Form.Invoke(action)
     End Sub
 
+    ' What the tree view does when the user clicks a node's check box.
+    Public Shared Sub UserChecks(ByVal node As TreeNode)
+        GetType(TreeNode).GetField("check_reason", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(node, TreeViewAction.ByMouse)
+        node.Checked = True
+    End Sub
+
+    ' What the toolbar does when its order button is clicked.
+    Public Sub PressOrderButton()
+        Click(Sub() GetType(ToolBar).GetMethod("OnButtonClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.ToolBar1, {New ToolBarButtonClickEventArgs(Form.tbOrder)}))
+    End Sub
+
+    ' Orders two of the first product for the table with the order button, and waits until the
+    ' server has accepted it.
+    Public Sub Order(ByVal table As Integer)
+        Click(Sub()
+                  Form.TrackBar1.Value = table
+                  UserChecks(Form.treeMenu.Nodes(0).Nodes(0).Nodes(0).Nodes(1))
+              End Sub)
+        PressOrderButton()
+        WaitForStatus("Order's processed on: localhost")
+        WaitFor(Function() Form.tbOrder.Enabled, "the buttons enabled again")
+    End Sub
+
+    Public ReadOnly Property Dialogs As String()
+        Get
+            SyncLock _said
+                Return _said.ToArray()
+            End SyncLock
+        End Get
+    End Property
+
     Public Function Said(ByVal text As String) As Boolean
         SyncLock _said
             Return _said.Contains(text)
@@ -203,8 +234,9 @@ Friend NotInheritable Class Peer
         Me.New(New TcpClient("127.0.0.1", port))
     End Sub
 
-    Public Sub Send(ByVal message As String)
-        Dim bytes As Byte() = Encoding.ASCII.GetBytes(message & [Global].Terminator)
+    ' Sends the message, ended by the terminator unless told otherwise.
+    Public Sub Send(ByVal message As String, Optional ByVal ended As Boolean = True)
+        Dim bytes As Byte() = Encoding.ASCII.GetBytes(message & If(ended, [Global].Terminator, ""))
         _client.GetStream().Write(bytes, 0, bytes.Length)
     End Sub
 
