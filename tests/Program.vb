@@ -22,6 +22,7 @@ Friend NotInheritable Class Program
     Private ReadOnly _said As New List(Of String)
     Private ReadOnly _ui As Thread
     Private _stop As Boolean
+    Private _shown As Boolean
 
     ' Settings are key, value pairs that replace the test's defaults.
     Public Sub New(ByVal port As Integer, ParamArray settings As String())
@@ -41,6 +42,7 @@ Friend NotInheritable Class Program
         Dim created As New ManualResetEvent(False)
         _ui = New Thread(Sub()
                              Form = New MainForm()
+                             AddHandler Form.Shown, Sub() _shown = True
                              created.Set()
                              Application.Run(Form)
                          End Sub) With {.IsBackground = True}
@@ -159,11 +161,17 @@ Friend NotInheritable Class Program
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If _ui.IsAlive Then
+            ' Closed once started, as a user can.
+            WaitFor(Function() _shown OrElse Ended, "the program to have started")
             Try
                 Form.BeginInvoke(New MethodInvoker(AddressOf Form.Close))
             Catch ex As Exception
             End Try
-            _ui.Join(20000)
+            If Not _ui.Join(20000) Then
+                ' A program left running would take the X events of the next one.
+                Form.BeginInvoke(New MethodInvoker(AddressOf Application.ExitThread))
+                _ui.Join(20000)
+            End If
         End If
         _stop = True
     End Sub
