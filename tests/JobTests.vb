@@ -57,20 +57,19 @@ Public Class JobTests
     Public Sub ConnectAgainAndARefusedEmployee()
         Using server As New Server(), program As New Program(server.Port), other As New Peer(server.Port)
             program.WaitForStatus(Ready)
-            other.Send("CONNECT|John Smith")
-            Assert.Equal("JOIN", other.Receive())
-            program.Click(Sub()
-                              program.Form.TabControl1.SelectedTab = program.Form.tabEmployees
-                              program.Form.lbEmployee.SelectedItem = "John Smith"
-                              program.Form.btnSave.PerformClick()
-                          End Sub)
-            program.Click(Sub() program.Form.mnuConnect.PerformClick())
+            ' Another takes Jane Doe once Connect's DISCONNECT has freed the name.
+            program.Form.BeginInvoke(New MethodInvoker(AddressOf program.Form.mnuConnect.PerformClick))
+            Program.WaitFor(Function()
+                                other.Send("CONNECT|Jane Doe")
+                                Return other.Receive() = "JOIN"
+                            End Function, "Jane Doe freed")
             program.WaitForStatus("Employee's already connected!")
             Program.WaitFor(Function() program.Form.TabControl1.SelectedTab Is program.Form.tabEmployees, "the Employees tab")
+            Assert.True(program.MadeOnFormThread(program.Form.tabEmployees))
             Assert.Equal(3, program.Form.lbEmployee.Items.Count)
             other.Send("DISCONNECT")
             program.Click(Sub() program.Form.mnuConnect.PerformClick())
-            program.WaitForStatus("localhost is ready for: John Smith")
+            program.WaitForStatus(Ready)
         End Using
     End Sub
 
@@ -141,6 +140,7 @@ Public Class JobTests
             program.Click(Sub() program.Form.mnuLopendeOrders.PerformClick())
             program.WaitForStatus("Outstanding orders fetched for table: 5")
             Program.WaitFor(Function() program.Form.TabControl1.SelectedTab Is program.Form.tabOrders, "the Orders tab")
+            Assert.True(program.MadeOnFormThread(program.Form.dgTableOrders))
             Dim rows As DataTable = CType(program.Form.dgTableOrders.DataSource, DataTable)
             Assert.Equal("Cola", rows.Rows.Cast(Of DataRow).Single()("item"))
             Assert.Equal("2", rows.Rows(0)("qty"))

@@ -68,6 +68,11 @@ Friend NotInheritable Class Program
         Form.Invoke(action)
     End Sub
 
+    ' True when the control's window was made on the form's thread, the one that paints it.
+    Public Function MadeOnFormThread(ByVal control As Control) As Boolean
+        Return CBool(Form.Invoke(New Func(Of Boolean)(Function() Not control.InvokeRequired)))
+    End Function
+
     ' What the tree view does when the user clicks a node's check box.
     Public Shared Sub UserChecks(ByVal node As TreeNode)
         GetType(TreeNode).GetField("check_reason", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(node, TreeViewAction.ByMouse)
