@@ -252,6 +252,10 @@ Public Class JobTests
                               program.Form.txtName.Focus()
                           End Sub)
             program.WaitForDialog("Not a valid email address!")
+            ' The trial time is up.
+            program.Form.Kooktijd = 1800000
+            Program.WaitFor(Function() program.Ended, "the unregistered version to end")
+            Assert.True(program.Said("U.n.r.e.g.i.s.t.e.r.e.d. version goto www.vendor.example to buy the full version, this program will now exit!"))
         End Using
     End Sub
 
@@ -327,6 +331,7 @@ Public Class JobTests
             ' Hidden by Kiosk: hiding it again finds it hidden.
             Assert.Equal(IntPtr.Zero, ShowWindow(taskbar, 0))
             Dim sip As Button = program.Form.Controls.OfType(Of Button)().Single(Function(b) b.Text = "SIP")
+            Assert.Equal(0, program.Form.Controls.GetChildIndex(sip))
             Dim info(11) As Integer
             info(0) = 48
             program.Click(Sub() sip.PerformClick())
