@@ -19,16 +19,9 @@ Namespace OpenNETCF.Win32
             _key = key
         End Sub
 
-        ' The device has the keys that the program opens for writing; here a missing one is made.
+        ' The device has the keys that the program opens; here a missing one is made.
         Public Function OpenSubKey(ByVal name As String, ByVal writable As Boolean) As RegistryKey
-            Dim key As Microsoft.Win32.RegistryKey
-            If writable Then
-                key = _key.CreateSubKey(name)
-            Else
-                key = _key.OpenSubKey(name)
-            End If
-            If key Is Nothing Then Return Nothing
-            Return New RegistryKey(key)
+            Return New RegistryKey(_key.CreateSubKey(name, writable))
         End Function
 
         Public Sub SetValue(ByVal name As String, ByVal value As Object)

@@ -105,9 +105,7 @@ Friend NotInheritable Class Program
     End Property
 
     Public Function Said(ByVal text As String) As Boolean
-        SyncLock _said
-            Return _said.Contains(text)
-        End SyncLock
+        Return Dialogs.Contains(text)
     End Function
 
     Public Sub WaitForStatus(ByVal text As String)
@@ -115,7 +113,7 @@ Friend NotInheritable Class Program
     End Sub
 
     Public Sub WaitForDialog(ByVal text As String)
-        WaitFor(Function() Said(text), "dialog """ & text & """; seen: " & String.Join(" / ", _said))
+        WaitFor(Function() Said(text), "dialog """ & text & """; seen: " & String.Join(" / ", Dialogs))
     End Sub
 
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal what As String)

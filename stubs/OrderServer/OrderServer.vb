@@ -81,7 +81,7 @@ Module OrderServer
     End Sub
 
     ' Does what the message asks and returns the reply to the sender, or Nothing.
-    Function Handle(ByVal client As TcpClient, ByVal message As String) As String
+    Private Function Handle(ByVal client As TcpClient, ByVal message As String) As String
         Dim bar As Integer = message.IndexOf("|"c)
         Dim command As String = If(bar < 0, message, message.Substring(0, bar))
         Dim argument As String = If(bar < 0, "", message.Substring(bar + 1))
