@@ -3,8 +3,10 @@ Imports System.Runtime.InteropServices
 Public Class CFSound
     Private m_soundBytes As Byte()
     Private m_fileName As String
+    ' The bytes that an asynchronous sound plays from, pinned until the next sound replaces it.
+    Private Shared m_playing As GCHandle
 
-    <DllImport("CoreDll.dll", EntryPoint:="PlaySound", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    <DllImport("CoreDll.dll", EntryPoint:="PlaySound", ExactSpelling:=True, CharSet:=CharSet.Unicode, SetLastError:=True)> _
     Public Shared Function WCE_PlaySound(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef szSound As [String], ByVal hMod As IntPtr, ByVal flags As Integer) As Integer
     End Function
 
@@ -20,14 +22,22 @@ Public Class CFSound
     Public Sub New(ByVal stream As IO.Stream)
         ReDim m_soundBytes(stream.Length)
 
-        stream.Read(m_soundBytes, 0, CInt(Fix(stream.Length)))
+        Dim count As Integer
+        Dim offset As Integer = 0
+        Do
+            count = stream.Read(m_soundBytes, offset, CInt(Fix(stream.Length)) - offset)
+            offset += count
+        Loop While count > 0 AndAlso offset < stream.Length
     End Sub
 
     Public Sub Play()
         If m_fileName IsNot Nothing Then
             WCE_PlaySound(m_fileName, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_FILENAME)))
         Else
+            Dim previous As GCHandle = m_playing
+            m_playing = GCHandle.Alloc(m_soundBytes, GCHandleType.Pinned)
             WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_MEMORY)))
+            If previous.IsAllocated Then previous.Free()
         End If
     End Sub
 

@@ -308,7 +308,7 @@ Public Class Crypto
 
     End Function
 
-    Public Function ExportEncrypted(ByVal encrypted As String) As String
+    Public Shared Function ExportEncrypted(ByVal encrypted As String) As String
         Dim i As Integer
         ExportEncrypted = ""
         For i = 1 To Len(encrypted)
@@ -316,7 +316,7 @@ Public Class Crypto
         Next i
     End Function
 
-    Public Function ImportEncrypted(ByVal asExported As String) As String
+    Public Shared Function ImportEncrypted(ByVal asExported As String) As String
         Dim i As Integer
         ImportEncrypted = ""
         For i = 1 To Len(asExported) - 1 Step 2

@@ -2,7 +2,7 @@ Imports OpenNETCF.Win32
 
 Public Class Device
     Private regVersion As RegistryKey
-    Private keyName As String = "ControlPanel\\Backlight"
+    Private keyName As String = "ControlPanel\Backlight"
 
     Public Sub New()
     End Sub

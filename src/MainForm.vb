@@ -479,7 +479,7 @@ Public Class MainForm
                     .WriteEndElement()
 
                     .WriteStartElement("DATUM")
-                    .WriteString(Format(Now(), "dd/MM/yyyy hh:mm"))
+                    .WriteString(Format(Now(), "dd/MM/yyyy HH:mm"))
                     .WriteEndElement()
 
                     .WriteStartElement("company")
@@ -637,6 +637,7 @@ Public Class MainForm
                 MFclient.SendData("DISCONNECT")
             End If
             Thread.Sleep(4000)
+            ResetSocket()
             ConnectToServer()
             Thread.Sleep(MySleep)
         Catch ex As Exception
@@ -786,6 +787,7 @@ Public Class MainForm
 
                 Dim MyKiosk As Kiosk = New Kiosk(Me)
                 MyKiosk.Stop()
+                LogWriter.Close()
                 Me.Dispose()
             Catch ex As Exception
 
@@ -800,7 +802,7 @@ Public Class MainForm
         Dim reponse As Long
         reponse = MsgBox("Do you want to close table:  " & MyTable & "?", MsgBoxStyle.OkCancel, "DigiWaiter DesktopClient")
         If reponse = CType(1, Long) Then
-            MFclient.SendData("CLOSE|" & lbltable.Text)
+            MFclient.SendData("CLOSE|" & MyTable)
         End If
     End Sub
 
@@ -886,8 +888,12 @@ Public Class MainForm
     End Function
 
     Private Sub btnSaveSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveSettings.Click
-        SaveSettings()
-        MsgBox("Settings saved, you might need to re-connect!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "DigiWaiter PDA Client")
+        If IsNumeric(txtPortNum.Text) And IsNumeric(txtMaxTable.Text) Then
+            SaveSettings()
+            MsgBox("Settings saved, you might need to re-connect!", MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "DigiWaiter PDA Client")
+        Else
+            MsgBox("Numbers only!")
+        End If
     End Sub
 
 #End Region

@@ -57,7 +57,7 @@ Public Class Registry
         Try
             byteValue = GetValue(rootKey, keyName, valueName)
             If byteValue IsNot Nothing Then
-                value = Encoding.Unicode.GetString(byteValue, 0, byteValue.Length)
+                value = Encoding.Unicode.GetString(byteValue, 0, byteValue.Length).TrimEnd(ControlChars.NullChar)
             End If
         Catch
         End Try

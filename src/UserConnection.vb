@@ -123,11 +123,15 @@ Public Class UserConnection
                             End If
                         Else
                             ' A zero-byte read means the remote side closed the connection, so the
-                            ' loop ends.
+                            ' loop ends and the client is closed.
                             Reading = False
+                            Connected = False
+                            MainClient.Close()
                         End If
                     Catch ex As Exception
-
+                        Reading = False
+                        Connected = False
+                        RaiseEvent UserConnError(Me, "Connection error, please reconnect")
                     End Try
                 End If
                 ' The one-millisecond sleep lets other threads run while DataAvailable is polled.
@@ -148,7 +152,7 @@ Public Class UserConnection
                     Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(Data + "<data_end>")
                     ' BeginWrite returns before the bytes are sent; MyStreamWriterCallBack
                     ' finishes the write.
-                    MainClient.GetStream.BeginWrite(sendBytes, 0, sendBytes.Length, New AsyncCallback(AddressOf Me.MyStreamWriterCallBack), Nothing)
+                    MainClient.GetStream.BeginWrite(sendBytes, 0, sendBytes.Length, New AsyncCallback(AddressOf Me.MyStreamWriterCallBack), myNetworkStream)
 
                 End If
             End SyncLock
@@ -171,7 +175,7 @@ Public Class UserConnection
                 If MainClient.GetStream.CanWrite Then
                     ' Translate the passed message into ASCII and store it as a Byte array.
                     Dim sendBytes As [Byte]() = Encoding.ASCII.GetBytes(Data + "<data_end>")
-                    MainClient.GetStream.BeginWrite(sendBytes, 0, sendBytes.Length, New AsyncCallback(AddressOf Me.MyStreamWriterCallBack), Nothing)
+                    MainClient.GetStream.BeginWrite(sendBytes, 0, sendBytes.Length, New AsyncCallback(AddressOf Me.MyStreamWriterCallBack), myNetworkStream)
 
                 End If
             End SyncLock
@@ -183,12 +187,13 @@ Public Class UserConnection
     End Function
 
     Private Sub MyStreamWriterCallBack(ByVal ar As IAsyncResult)
-        Dim myNetworkStream As NetworkStream = MainClient.GetStream
+        ' The stream that the write was started on: Close may have released the client since.
+        Dim myNetworkStream As NetworkStream = CType(ar.AsyncState, NetworkStream)
         SyncLock myNetworkStream
             Try
                 ' EndWrite surfaces any error from the asynchronous send; it is shown in a message
                 ' box rather than raised as UserConnError.
-                MainClient.GetStream.EndWrite(ar)
+                myNetworkStream.EndWrite(ar)
             Catch ex As Exception
                 MsgBox(ex.ToString)
             End Try
@@ -223,8 +228,10 @@ Public Class UserConnection
         Try
             lineData = incomingString.Split("|"c)
             ' The event runs on the reader thread, so handlers that touch controls run off the UI
-            ' thread.
-            RaiseEvent LineReceived(Me, incomingString)
+            ' thread. Messages that arrived together are raised one by one.
+            For Each line As String In incomingString.Split(New String() {Terminator}, StringSplitOptions.None)
+                RaiseEvent LineReceived(Me, line)
+            Next
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try

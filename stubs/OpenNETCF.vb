@@ -19,8 +19,10 @@ Namespace OpenNETCF.Win32
             _key = key
         End Sub
 
-        ' The device has the keys that the program opens; here a missing one is made.
+        ' The device has the keys that the program opens; here a missing one is made. A name with
+        ' an empty part (two separators in a row) names no key: Nothing, as on the device.
         Public Function OpenSubKey(ByVal name As String, ByVal writable As Boolean) As RegistryKey
+            If name.Contains("\\") Then Return Nothing
             Return New RegistryKey(_key.CreateSubKey(name, writable))
         End Function
 

@@ -216,6 +216,14 @@ Public Class JobTests
                               program.Form.txtMaxTable.Text = "12x"
                           End Sub)
             Assert.True(program.Said("Numbers only!"))
+            ' Letters are not saved, so the next start can read the settings.
+            program.Click(Sub()
+                              program.Form.txtPortNum.Text = "10300x"
+                              program.Form.btnSaveSettings.PerformClick()
+                          End Sub)
+            Assert.Equal(2, program.Dialogs.Count(Function(d) d = "Numbers only!"))
+            Assert.Equal("20", New Settings().GetString(SettingKeys.MaxTable))
+            Assert.Equal(server.Port.ToString(), New Settings().GetString(SettingKeys.PortNumber))
             program.Click(Sub()
                               program.Form.txtMaxTable.Text = "12"
                               program.Form.txtHostName.Text = "127.0.0.1"
@@ -326,6 +334,7 @@ Public Class JobTests
     <Fact>
     Public Sub DeviceKioskInputPanelAndBacklight()
         Dim taskbar As IntPtr = FindWindow("HHTaskBar", Nothing)
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("ControlPanel\Backlight").DeleteValue("BatteryTimeout", False)
         Using server As New Server(), program As New Program(server.Port)
             program.WaitForStatus(Ready)
             ' Hidden by Kiosk: hiding it again finds it hidden.

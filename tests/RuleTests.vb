@@ -35,7 +35,10 @@ Public Class RuleTests
             Program.WaitFor(Function() lines.Count = 1, "one line")
             server.Send("BROAD|Kitchen closes")
             Program.WaitFor(Function() lines.Count = 2, "a second line")
-            Assert.Equal({"CHAT|John Smith: table 5 is ready", "BROAD|Kitchen closes"}, lines)
+            ' Two messages that arrive together.
+            server.Send("ORDERACCEPTED<data_end>CHAT|John Smith: ok")
+            Program.WaitFor(Function() lines.Count = 4, "two more lines")
+            Assert.Equal({"CHAT|John Smith: table 5 is ready", "BROAD|Kitchen closes", "ORDERACCEPTED", "CHAT|John Smith: ok"}, lines)
         End Using
         connection.Close()
         listener.Stop()
