@@ -25,27 +25,27 @@ Public Class CFSound
         Dim count As Integer
         Dim offset As Integer = 0
         Do
-            count = stream.Read(m_soundBytes, offset, CInt(Fix(stream.Length)) - offset)
+            count = stream.Read(m_soundBytes, offset, CInt(stream.Length) - offset)
             offset += count
         Loop While count > 0 AndAlso offset < stream.Length
     End Sub
 
     Public Sub Play()
         If m_fileName IsNot Nothing Then
-            WCE_PlaySound(m_fileName, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_FILENAME)))
+            WCE_PlaySound(m_fileName, IntPtr.Zero, Flags.SND_ASYNC Or Flags.SND_FILENAME)
         Else
             Dim previous As GCHandle = m_playing
             m_playing = GCHandle.Alloc(m_soundBytes, GCHandleType.Pinned)
-            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, CInt(Fix(Flags.SND_ASYNC Or Flags.SND_MEMORY)))
+            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, Flags.SND_ASYNC Or Flags.SND_MEMORY)
             If previous.IsAllocated Then previous.Free()
         End If
     End Sub
 
     Public Sub PlaySync()
         If m_fileName IsNot Nothing Then
-            WCE_PlaySound(m_fileName, IntPtr.Zero, CInt(Fix(Flags.SND_SYNC Or Flags.SND_FILENAME)))
+            WCE_PlaySound(m_fileName, IntPtr.Zero, Flags.SND_SYNC Or Flags.SND_FILENAME)
         Else
-            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, CInt(Fix(Flags.SND_SYNC Or Flags.SND_MEMORY)))
+            WCE_PlaySoundBytes(m_soundBytes, IntPtr.Zero, Flags.SND_SYNC Or Flags.SND_MEMORY)
         End If
     End Sub
 
