@@ -43,7 +43,7 @@ Public Class Kiosk
     End Function
 
     <DllImport("coredll.dll")> _
-    Private Shared Function EnableWindow(ByVal hwnd_Renamed As IntPtr, _
+    Private Shared Function EnableWindow(ByVal hWnd As IntPtr, _
     ByVal enabled As Boolean) As Boolean
     End Function
 
@@ -112,14 +112,13 @@ Public Class Kiosk
         Dim taskbar As IntPtr = FindWindow("HHTaskBar", Nothing)
 
         If taskbar.Equals(IntPtr.Zero) Then Return
-        Dim ret1 As IntPtr
 
         If enabled Then
-            ret1 = ShowWindow(taskbar, SW_SHOW)
+            ShowWindow(taskbar, SW_SHOW)
         Else
-            ret1 = ShowWindow(taskbar, SW_HIDE)
+            ShowWindow(taskbar, SW_HIDE)
         End If
-        Dim ret2 As Boolean = EnableWindow(taskbar, enabled)
+        EnableWindow(taskbar, enabled)
     End Sub
 
     Public Sub ShowSIP(ByVal value As Boolean)
