@@ -1,7 +1,7 @@
 Imports OpenNETCF.Win32
 
 Public Class Device
-    Private regVersion As RegistryKey
+    Private backlightKey As RegistryKey
     Private keyName As String = "ControlPanel\Backlight"
 
     Public Sub New()
@@ -9,9 +9,9 @@ Public Class Device
 
     Public Sub SetBatteryTimeOut()
         Try
-            regVersion = OpenNETCF.Win32.Registry.CurrentUser.OpenSubKey(keyName, True)
-            regVersion.SetValue("BatteryTimeout", 900)
-            regVersion.Close()
+            backlightKey = OpenNETCF.Win32.Registry.CurrentUser.OpenSubKey(keyName, True)
+            backlightKey.SetValue("BatteryTimeout", 900)
+            backlightKey.Close()
         Catch ex As Exception
 
         End Try

@@ -27,8 +27,8 @@ Public Class IOTool
         End Try
 
         ' Do the long way if phone handle
-        Dim ddd As String = Assembly.GetExecutingAssembly().GetName().CodeBase
-        Return (New FileInfo(ddd)).DirectoryName
+        Dim codeBase As String = Assembly.GetExecutingAssembly().GetName().CodeBase
+        Return (New FileInfo(codeBase)).DirectoryName
     End Function
 
 End Class
