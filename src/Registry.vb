@@ -94,24 +94,24 @@ Public Class Registry
                                       ByVal keyName As String, _
                                       ByVal valueName As String) As Byte()
 
-        Dim Dataset As Byte() = Nothing
-        Dim Data As Integer = 0
+        Dim valueData As Byte() = Nothing
+        Dim valueType As Integer = 0
 
         Dim hKey As Integer = 0
         Dim datalen As Integer
-        Dim E As Integer
+        Dim status As Integer
 
         Try
-            E = WinApi.RegOpenKeyEx(rootKey, keyName, 0, 0, hKey)
+            status = WinApi.RegOpenKeyEx(rootKey, keyName, 0, 0, hKey)
 
-            If E = 0 Then
+            If status = 0 Then
                 datalen = 0
-                WinApi.RegQueryValueEx(hKey, valueName, 0, Data, Nothing, datalen)
+                WinApi.RegQueryValueEx(hKey, valueName, 0, valueType, Nothing, datalen)
 
                 ' Allocate return buffer and query the value.
                 If datalen <> 0 Then
-                    Dataset = New Byte(datalen - 1) {}
-                    WinApi.RegQueryValueEx(hKey, valueName, 0, Data, Dataset, datalen)
+                    valueData = New Byte(datalen - 1) {}
+                    WinApi.RegQueryValueEx(hKey, valueName, 0, valueType, valueData, datalen)
                 End If
             End If
         Finally
@@ -120,7 +120,7 @@ Public Class Registry
             End If
         End Try
 
-        Return Dataset
+        Return valueData
     End Function
 #End Region
 End Class
