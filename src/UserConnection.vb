@@ -79,13 +79,13 @@ Public Class UserConnection
                 Connected = True
             Catch ex As SocketException
                 Select Case ex.ErrorCode
-                    Case 10060 'WSAETIMEDOUT - Connection timed out
+                    Case SocketError.TimedOut
                         MsgBox("Server with name: " & [Global].Settings.GetString("HostName") & " on port: " & [Global].Settings.GetString("PortNumber") & " unreachable!", MsgBoxStyle.Exclamation)
-                    Case 10061 'WSAECONNREFUSED - Connection refused
+                    Case SocketError.ConnectionRefused
                         MsgBox("Server's down. Restart server and try again.", MsgBoxStyle.Exclamation)
-                    Case 11001 'WSAHOST_NOT_FOUND - Host not found
+                    Case SocketError.HostNotFound
                         MsgBox("No server known as: ", MsgBoxStyle.Exclamation)
-                    Case 10065 'WSAEHOSTUNREACH
+                    Case SocketError.HostUnreachable
                         MsgBox("No wireless connection?", MsgBoxStyle.Exclamation)
                     Case Else 'something else happened
                         MsgBox("Unknown error: " & CStr(ex.ErrorCode))
@@ -203,7 +203,6 @@ Public Class UserConnection
 
     Public Sub ProcessSocketCommand()
 
-        Dim lineData() As String
         Dim incomingString As String
         Try
 
@@ -226,7 +225,6 @@ Public Class UserConnection
             MsgBox(ex.ToString)
         End Try
         Try
-            lineData = incomingString.Split("|"c)
             ' The event runs on the reader thread, so handlers that touch controls run off the UI
             ' thread. Messages that arrived together are raised one by one.
             For Each line As String In incomingString.Split(New String() {Terminator}, StringSplitOptions.None)
@@ -266,8 +264,6 @@ Public Class UserConnection
             End If
             ' Display all IP addresses found
             Console.WriteLine("IP addresses found are:")
-            Dim AliasCount As Integer = 0
-            Dim IpCount As Integer = 0
             ' Only the first address in AddressList is returned. If the list is empty or the
             ' lookup throws, the function returns Nothing.
             For Each MyIpAddress In MyIpHostEntry.AddressList
