@@ -104,7 +104,7 @@ Public Class MainForm
 
         Dim Version As System.Reflection.AssemblyName
         Version = System.Reflection.Assembly.GetExecutingAssembly().GetName
-        lblversion.Text = String.Format("Version " & "{0}.{1}.{2}", _
+        lblversion.Text = String.Format("Version {0}.{1}.{2}", _
         Version.Version.Major, Version.Version.Minor, Version.Version.Build)
 
         If HOSTNAME = "" Then
@@ -154,14 +154,14 @@ Public Class MainForm
 
     End Sub
     Public Sub DisableButtons()
-        ToolBar1.Buttons(4).Enabled = False
+        tbOrder.Enabled = False
         btnBroadCast.Enabled = False
         mnuLopendeOrders.Enabled = False
         mnuConnect.Enabled = False
         mnuExit.Enabled = False
     End Sub
     Public Sub EnableButtons(ByVal sender As Object, ByVal e As System.EventArgs)
-        ToolBar1.Buttons(4).Enabled = True
+        tbOrder.Enabled = True
         btnBroadCast.Enabled = True
         mnuLopendeOrders.Enabled = True
         mnuConnect.Enabled = True
@@ -180,7 +180,6 @@ Public Class MainForm
             treeMenu.Enabled = False
             lblStatus.Text = "Fetching data..."
             MyString = ""
-            Dim order As Byte() = Encoding.ASCII.GetBytes(MyString)
             MFclient.SendData("REQMENU|")
             treeMenu.Enabled = True
         Catch ex As Exception
@@ -801,7 +800,7 @@ Public Class MainForm
     Private Sub CloseTable(ByVal MyTable As String)
         Dim reponse As Long
         reponse = MsgBox("Do you want to close table:  " & MyTable & "?", MsgBoxStyle.OkCancel, "DigiWaiter DesktopClient")
-        If reponse = CType(1, Long) Then
+        If reponse = MsgBoxResult.Ok Then
             MFclient.SendData("CLOSE|" & MyTable)
         End If
     End Sub
@@ -853,7 +852,6 @@ Public Class MainForm
 
     Private Function FindTabControl(ByVal MyText As String) As Integer
         Dim MyTabPages As New TabControl.TabPageCollection(TabControl1)
-        Dim shrCurTab As Integer = TabControl1.SelectedIndex
         Dim CounterFind As Integer
 
         For CounterFind = 0 To MyTabPages.Count - 1
@@ -901,7 +899,6 @@ Public Class MainForm
 #Region "Employees"
     Private Sub LoadEmployees()
         Dim MyDs As New DataSet
-        Dim CommonIOTool As New IOTool
         lbEmployee.Items.Clear()
         Try
             MyDs.Clear()
